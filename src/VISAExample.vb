@@ -96,6 +96,11 @@ Public Class VISAExample
 				' Masking with 128 keeps only bit 7 of the status byte, so the loop ignores every
 				' other status bit.
 				errorStatus = viReadSTB(vi, STB)
+				If errorStatus < 0 Then
+					MsgBox("I/O Error")
+					errorStatus = viClose(vi)
+					End
+				End If
 				STB = STB And 128
 			Loop Until STB = 128
 			
@@ -122,6 +127,11 @@ Public Class VISAExample
 			' LTrim drops that space because the count must follow "%," directly: 4100 gives
 			' "%,4100lf", which reads 4100 comma-separated doubles.
 			errorStatus = viScanf(vi, "%," & LTrim(Str(NumReadings)) & "lf", ReadingsArray)
+			If errorStatus < 0 Then
+				MsgBox("I/O Error")
+				errorStatus = viClose(vi)
+				End
+			End If
 			' Print the returned readings to screen
 			For i = 0 To NumReadings - 1
 				List1.Items.Add(Str(i + 1) & vbTab & Str(ReadingsArray(i)))
@@ -139,15 +149,17 @@ Public Class VISAExample
 		' The return value will be true if the open was successful.
 		'-------------------------------------------------------------------------
 		Try
-			' Closes any earlier session first, so reselecting an address does not leave the old
-			' handle open.
+			' Closes any earlier session and resource manager first, so reselecting an address does
+			' not leave the old handles open.
 			If connected Then
 				errorStatus = viClose(vi)
+				errorStatus = viClose(videfaultRM)
 			End If
 			errorStatus = viOpenDefaultRM(videfaultRM)
 			' form address string based on address in Text Box control
 			errorStatus = viOpen(videfaultRM, UCase(ioType.Text) & "::INSTR", 0, 0, vi)
 			If errorStatus < 0 Then
+				errorStatus = viClose(videfaultRM)
 				MsgBox("Unable to Open port; check address")
 				ioType.Text = "GPIB0::22"
 				ioType.Refresh()
@@ -167,6 +179,8 @@ Public Class VISAExample
 			ReturnedData = GetData()
 			' IF instrument ID not correct then exit and reset button caption and flag
 			If InStr(ReturnedData, "3458A") = 0 Then
+				errorStatus = viClose(vi)
+				errorStatus = viClose(videfaultRM)
 				MsgBox("Incorrect instrument addressed; use the correct address.")
 				ioType.Text = "GPIB0::22"
 				ioType.Refresh()

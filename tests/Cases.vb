@@ -34,6 +34,8 @@ Module Cases
 			If form Is Nothing Then Exit Sub
 			Console.WriteLine("Session closed: " & (viClose(Field(form, "vi")) < 0))
 			Console.WriteLine("Resource manager closed: " & (viClose(Field(form, "videfaultRM")) < 0))
+			' Any other session the program opened and did not close (the stand-in hands out 1 to 64).
+			Console.WriteLine("Sessions left open: " & Enumerable.Range(1, 64).Count(Function(i) viClose(i) >= 0))
 		End Sub
 		timer.Start()
 		VISAExample.Main()

@@ -37,6 +37,8 @@ Public Class JobTests
 		Assert.DoesNotContain("MsgBox", output)
 		Assert.Contains("List: Instrument ID is:" & vbLf & "List: HP3458A" & vbLf & "Session", output)
 		Assert.Contains("Title:", output)
+		' The form closes with the last session still open; the one selected before it was closed.
+		Assert.Contains("Session closed: False" & vbLf & "Resource manager closed: False" & vbLf & "Sessions left open: 0", output)
 	End Sub
 
 	<Theory>
@@ -47,6 +49,7 @@ Public Class JobTests
 		Assert.Contains("MsgBox: " & message, output)
 		Assert.Contains("Control: GPIB0::22" & vbLf, output)
 		Assert.DoesNotContain("List:", output)
+		Assert.Contains("Session closed: True" & vbLf & "Resource manager closed: True" & vbLf & "Sessions left open: 0", output)
 	End Sub
 
 	<Fact>
