@@ -87,7 +87,7 @@ Public Class VISAExample
 		' must first be armed and triggered before any data can be acquired.
 		'-------------------------------------------------------------------------
 		Try
-			Dim STB As Integer
+			Dim STB As Short
 			Dim i As Integer
 			SendCmd("TARM SGL")
 			' at this point, reading has been triggered and is being taken
