@@ -25,5 +25,5 @@ Module visa32
 	''' StringBuilder for text, Double array for a list of numbers.
 	''' </summary>
 	Public Declare Function viScanf Lib "visa32.dll" (ByVal vi As Integer, ByVal readfmt As String, ByVal returnStr As StringBuilder) As Integer
-	Public Declare Function viScanf Lib "visa32.dll" (ByVal vi As Integer, ByVal readfmt As String, ByVal returnStr() As Double) As Integer
+	Public Declare Function viScanf Lib "visa32.dll" (ByVal vi As Integer, ByVal readfmt As String, ByVal returnArray() As Double) As Integer
 End Module
